@@ -1,0 +1,58 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>Runs mono EDKB16.exe against the stand-in, as the scheduler does, and reads the databases.</summary>
+Public Class BatchRunTests
+    Private Const Known As String = "INSERT INTO applikation (applikationnr, bezeichnung) VALUES (16, 'EDKB16'); INSERT INTO avq_objekt (obj_nr) VALUES (1001), (1002);"
+    Private Const Sent As String = "SELECT obj_nr, obj_type_id, trig_obj_id, dok_status_id, dok_typ_id, script_id, instructions FROM avq_sst ORDER BY sstnr"
+    Private Const Mail As String = "SELECT email, substr(betreff, 1, instr(betreff, ':') - 1), replace(meldung, char(10), ' ') FROM mail"
+
+    <Fact>
+    Public Sub Accepted_documents_are_sent_journaled_mailed_and_logged_with_passwords_masked()
+        Using server As New StandIn(Known & "
+            INSERT INTO dokument_docm VALUES (1, 'DOK1', 0), (2, 'DOK2', 0), (3, 'DOK3', 2);
+            INSERT INTO avq_schnittstelle VALUES (1, 1001, 5, 'T-1', 2, 310, 7, 'drucken'), (2, 1002, 6, 'T-2', 3, 320, 8, 'archivieren'),
+                                                 (3, 1001, 5, 'T-3', 2, 310, 7, 'drucken');")
+            Assert.Equal(0, server.RunProgram(debugMode:=True))
+
+            Assert.Equal({"1|2", "2|2", "3|2"}, server.Query("SELECT dokument_docmnr, status FROM dokument_docm"))
+            Assert.Equal({"1001|5|T-1|2|310|7|drucken", "1002|6|T-2|3|320|8|archivieren"}, server.Query(Sent))
+            Assert.Equal({"16|1"}, server.Query("SELECT j.applikationnr, a.lastrun IS NOT NULL FROM journal j JOIN applikation a USING (applikationnr)"))
+            Dim entries = server.Query("SELECT eintrag FROM journaleintrag ORDER BY journaleintragnr")
+            Assert.Equal({"Start EDKB16", "Send_Data OK: Call_Params: 1001 / 5 / T-1/ 2 / 7 / drucken",
+                          "Send_Data OK: Call_Params: 1002 / 6 / T-2/ 3 / 8 / archivieren", "Stop EDKB16"}, entries)
+            Dim mails = server.Query(Mail)
+            Assert.Single(mails)
+            Assert.StartsWith("edoka-betrieb@localhost|EDKB16 - Return 0|", mails(0))
+            Assert.Contains("Anzahl korrekt verarbeitet: 2", mails(0))
+
+            Dim debugLog = File.ReadAllText(Path.Combine(server.Folder, "EDKB16_debug.txt"))
+            Assert.Contains("EDOKA-Connection: Data Source=127.0.0.1," & server.Port, debugLog)
+            Assert.Contains("Password=*****", debugLog)
+            Assert.DoesNotContain("geheim", debugLog)
+            Assert.Contains("Send_Data OK: Call_Params: 1002", debugLog)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_refused_document_and_one_without_interface_data_stay_at_1_while_the_others_go_on()
+        Using server As New StandIn(Known & "
+            INSERT INTO dokument_docm VALUES (1, 'DOK1', 0), (2, 'DOK2', 0), (3, 'DOK3', 0);
+            INSERT INTO avq_schnittstelle VALUES (1, 999, 5, 'T-1', 2, 310, 7, 'drucken'), (3, 1002, 5, 'T-3', 2, 310, 7, 'drucken');")
+            Assert.Equal(0, server.RunProgram(debugMode:=False))
+
+            Assert.Equal({"1|1", "2|1", "3|2"}, server.Query("SELECT dokument_docmnr, status FROM dokument_docm"))
+            Assert.Equal({"1002|5|T-3|2|310|7|drucken"}, server.Query(Sent))
+            Dim refused = server.Query("SELECT replace(eintrag, char(10), ' ') FROM journaleintrag WHERE eintrag LIKE 'Errror AVQ Send_Data%'")
+            Assert.Single(refused)
+            Assert.Contains("999 / 5 / T-1", refused(0))
+            Assert.Contains("FOREIGN KEY constraint failed", refused(0))
+            Dim mails = server.Query(Mail)
+            Assert.Single(mails)
+            Assert.StartsWith("edoka-betrieb@localhost|EDKB16 - Return 16|", mails(0))
+            Assert.Contains("Anzahl korrekt verarbeitet: 1", mails(0))
+            Assert.Contains("AVQ-Error: SQLite Error 19: 'FOREIGN KEY constraint failed'", mails(0))
+            Assert.Contains("Dokument_docmnr: 2 Dokumentid:DOK2 Fehler:Keine Schnittstellendaten", mails(0))
+        End Using
+    End Sub
+End Class
