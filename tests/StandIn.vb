@@ -55,7 +55,9 @@ Public Class StandIn
 
     Public Sub Dispose() Implements IDisposable.Dispose
         server.Kill()
+        server.WaitForExit()
         server.Dispose()
+        Directory.Delete(Folder, True)
     End Sub
 
     Private Shared Function Start(command As String, arguments As String, workingDirectory As String) As Process
