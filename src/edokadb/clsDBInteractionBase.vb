@@ -52,9 +52,6 @@ Namespace edokadb
 		''' </summary>
 		Public WriteOnly Property cpMainConnectionProvider() As clsConnectionProvider
 			Set(ByVal Value As clsConnectionProvider)
-				If Value Is Nothing Then
-					Throw New ArgumentNullException("cpMainConnectionProvider", "Nothing passed as value to this property which is not allowed.")
-				End If
 				If m_bMainConnectionIsCreatedLocal Then
 					m_scoMainConnection.Dispose()
 					m_bMainConnectionIsCreatedLocal = False
