@@ -55,11 +55,13 @@ Module Module1
 			If db.Get_AVQ_Data(dr("dokument_docmnr"), dr("dokumentid")) Then
 				clslog.Writelog("Anzahl Datensätze: " & db.AVQ_Data.Rows.Count.ToString)
 				clslog.Writelog("----")
-				' Only the first returned interface row is sent.
-				If Generate_Docm(db.AVQ_Data.Rows(0)) Then
+				' Only the first returned interface row is sent; a document with no row is skipped.
+				If db.AVQ_Data.Rows.Count > 0 AndAlso Generate_Docm(db.AVQ_Data.Rows(0)) Then
 					db.Set_Status(dr(0), 2)
 					Counter_Correct += 1
 				End If
+			Else
+				JobReturn = 1
 			End If
 		Next
 	End Sub

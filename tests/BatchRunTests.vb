@@ -55,4 +55,25 @@ Public Class BatchRunTests
             Assert.Contains("Dokument_docmnr: 2 Dokumentid:DOK2 Fehler:Keine Schnittstellendaten", mails(0))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub A_lookup_error_is_mailed_as_a_failure_and_a_document_without_rows_is_skipped()
+        Using server As New StandIn(Known & "
+            INSERT INTO dokument_docm VALUES (1, 'DOK1', 0), (2, 'DOK2', 0), (3, 'DOK3', 0);
+            INSERT INTO avq_schnittstelle VALUES (3, 1001, 5, 'T-3', 2, 310, 7, 'drucken');
+-- procedure sp_avaloq_docm
+SELECT obj_nr AS ""@i_obj_nr"", obj_type_id AS ""@i_obj_type_id"", trig_obj_id AS ""@i_trig_obj_id"", dok_status_id AS ""@i_dok_status_id"",
+       dok_typ_id AS ""@i_dok_typ_id"", script_id AS ""@i_script_id"", instructions AS ""@i_instructions""
+  FROM avq_schnittstelle WHERE dokument_docmnr = @dokument_docmnr;
+SELECT CASE WHEN @dokumentid = 'DOK1' THEN 'Dokument gesperrt' ELSE '' END AS ""@oreturn"";")
+            Assert.Equal(0, server.RunProgram(debugMode:=False))
+
+            Assert.Equal({"1|1", "2|1", "3|2"}, server.Query("SELECT dokument_docmnr, status FROM dokument_docm"))
+            Dim mails = server.Query(Mail)
+            Assert.Single(mails)
+            Assert.StartsWith("edoka-betrieb@localhost|EDKB16 - Return 16|", mails(0))
+            Assert.Contains("Anzahl korrekt verarbeitet: 1", mails(0))
+            Assert.Contains("Dokument_docmnr: 1 Dokumentid:DOK1 Fehler:Dokument gesperrt", mails(0))
+        End Using
+    End Sub
 End Class
