@@ -101,6 +101,7 @@ Public Class clsDB
             Throw New Exception("sp_avaloq_dokument_docm::" & sqlCmp_Commands.CommandText & "::Error occured." & ex.Message, ex)
         Finally
             sqlCmp_Commands.Dispose()
+            sqlCon.Dispose()
         End Try
 
     End Sub

@@ -203,6 +203,7 @@ Public Class ClsParameters
         Catch ex As Exception
             ' Carries the exception text so the caller can report why loading failed.
             Meldung = ex.Message
+            If oread IsNot Nothing Then oread.Close()
             Return False
 
         End Try
