@@ -10,18 +10,15 @@ Public Class DB_Connection
 	Shared Sub New()
 		Try
 			oread = File.OpenText(appPath & "edokaconn.cfg")
-			sConnectionString_edoka = (oread.ReadLine())
-			sConnectionString_edoka = (sConnectionString_edoka)
+			sConnectionString_edoka = oread.ReadLine()
 			oread.Close()
 
 			oread = File.OpenText(appPath & "journaleconn.cfg")
-			sConnectionString_journale = (oread.ReadLine())
-			sConnectionString_journale = (sConnectionString_journale)
+			sConnectionString_journale = oread.ReadLine()
 			oread.Close()
 
 			oread = File.OpenText(appPath & "avqconn.cfg")
-			sConnectionstring_Avaloq = (oread.ReadLine())
-			sConnectionstring_Avaloq = (sConnectionstring_Avaloq)
+			sConnectionstring_Avaloq = oread.ReadLine()
 			oread.Close()
 
 			conn_edoka.sConnectionString = sConnectionString_edoka
