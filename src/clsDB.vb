@@ -10,7 +10,6 @@ Public Class clsDB
 
         Dim sqlCmp_Commands As New SqlCommand  'läuft auf edoka (Stucklistengenerierung)
         Dim sqlCon As SqlConnection = New SqlConnection(sConnectionString_edoka)
-        Dim iReturncode As Integer
         Dim sqlDap As SqlDataAdapter = New SqlDataAdapter(sqlCmp_Commands)
 
         sqlCmp_Commands.CommandText = "sp_avaloq_document_docm"
@@ -43,7 +42,6 @@ Public Class clsDB
         Dim sqlCmp_Commands As New SqlCommand  'läuft auf edoka (Stucklistengenerierung)
         Dim sqlDap As SqlDataAdapter = New SqlDataAdapter(sqlCmp_Commands)
         Dim sqlCon As SqlConnection = New SqlConnection(sConnectionString_edoka)
-        Dim iReturncode As Integer
 
         sqlCmp_Commands.CommandText = "sp_avaloq_docm"
         sqlCmp_Commands.CommandType = CommandType.StoredProcedure
@@ -82,7 +80,6 @@ Public Class clsDB
         AVQ_Data.Rows.Clear()
         Dim sqlCmp_Commands As New SqlCommand  'läuft auf edoka (Stucklistengenerierung)
         Dim sqlCon As SqlConnection = New SqlConnection(sConnectionString_edoka)
-        Dim iReturncode As Integer
 
         sqlCmp_Commands.CommandText = "sp_avaloq_document_docm"
         sqlCmp_Commands.CommandType = CommandType.StoredProcedure
@@ -107,7 +104,6 @@ Public Class clsDB
     End Sub
     Public Function Sendmail(ByVal email As String, ByVal msg As Integer, ByVal counter As Integer) As Boolean
 
-        Dim iReturncode As Integer
         Dim betreff As String = ""
         Dim meldung As String = ""
 
@@ -126,7 +122,6 @@ Public Class clsDB
 
         sqlCmp_Commands.CommandText = "dbo.SP_SendMail"
         sqlCmp_Commands.CommandType = CommandType.StoredProcedure
-        Dim dt_return As DataTable = New DataTable
 
         sqlCmp_Commands.Parameters.Add(New SqlParameter("@email", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, email))
         sqlCmp_Commands.Parameters.Add(New SqlParameter("@betreff", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, betreff))

@@ -64,7 +64,7 @@ Namespace edokadb
                     End If
                 End If
                 ' The affected-row count is ignored. Only @iErrorCode decides success.
-                Dim tmpRetVal As Integer = cmdToExecute.ExecuteNonQuery()
+                cmdToExecute.ExecuteNonQuery()
                 ' Output values can be read only after execution. This replaces the field with the
                 ' new key, so later Update or Delete calls target the inserted row.
                 Me.m_iJournaleintragnr = CType(cmdToExecute.Parameters("@ijournaleintragnr").Value, SqlInt32)
@@ -121,7 +121,7 @@ Namespace edokadb
                     End If
                 End If
                 ' Success depends only on @iErrorCode. Zero rows matched is not detected here.
-                Dim tmpRetVal As Integer = cmdToExecute.ExecuteNonQuery()
+                cmdToExecute.ExecuteNonQuery()
                 Me.m_iErrorCode = CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32)
 
                 If Not (m_iErrorCode.Equals(New SqlInt32(0))) Then
@@ -164,7 +164,7 @@ Namespace edokadb
                         cmdToExecute.Transaction = m_cpMainConnectionProvider.stCurrentTransaction
                     End If
                 End If
-                Dim tmpRetVal As Integer = cmdToExecute.ExecuteNonQuery()
+                cmdToExecute.ExecuteNonQuery()
                 Me.m_iErrorCode = CType(cmdToExecute.Parameters("@iErrorCode").Value, SqlInt32)
 
                 If Not (m_iErrorCode.Equals(New SqlInt32(0))) Then
